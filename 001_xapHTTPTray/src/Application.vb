@@ -531,4 +531,8 @@ Public Class Application
     Public Function CustomFooter(ByVal sFooterTitle As String) As String
         Return Headers.Xcustomfooter(sFooterTitle)
     End Function
+
+    Public Function TrayPage(ByVal oRequest As Request) As String
+        Return TCPServerModule.TrayPage(oRequest)
+    End Function
 End Class

@@ -269,7 +269,7 @@ Public Class tsoNet
 		' Checking for Nothing lets both Close and the finalizer call this more than once.
 		If oFileStream Is Nothing Then Exit Sub
 
-		If debug Then
+		If DebugLog Then
 			If oFileStream.CanRead Then
 				hsWritelog(XapAppModule.PLUGIN_DEBUG, "TSONet Close " & sFile & " ,FileLength=" & oFileStream.Length)
 			Else

@@ -108,7 +108,7 @@ Module Headers
     Public oSMTPServer As Listen
     Public oHTTPServer As HTTPServer
     Public tsoTrace As tsoNet
-    Public hs As Scheduler.Application
+    Public hs As Application
     Public gHeaderLinks As String
     Public DebugLog As Boolean
     Public gOnConnectResponse As Boolean
@@ -377,8 +377,8 @@ Module Headers
         Dim ServerInfo(1) As String
         Try
             Dim position As Integer
-            s = oRequest.Item("Host")
-            If (s = "") Then s = oRequest.Item("Referer")
+            s = oRequest("Host")
+            If (s = "") Then s = oRequest("Referer")
             ServerInfo(0) = Trim(s)
             ServerInfo(1) = "80"
             If (s <> "") Then

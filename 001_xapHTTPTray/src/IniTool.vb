@@ -117,7 +117,7 @@ Class IniTool
   End Sub
 
 
-  Public Function Read (ByVal Header As String, ByVal Key As String, ByVal defaultvalue As String) As String
+  Public Function Read (ByVal Header As String, ByVal Key As String, Optional ByVal defaultvalue As String = "") As String
   Dim sThisKey As String
 
     ' A stored empty value counts as missing and returns the default.

@@ -65,7 +65,7 @@ Module xAPModule
                         sKey = .GetItem("Config.Group", "Key")
                         sDatum = .GetItem("Config.Group", "Value")
                         sFile = .GetItem("Config.Group", "File")
-                        oCallback.SetIniValue(sSection, sKey, sDatum, sFile)
+                        oCallback.SetInternalValue(sSection, sKey, sDatum, sFile)
                     Else 'pass to callback to take care of it
                         If DebugLog Then hsWritelogFile(PLUGIN_DEBUG, "ReadMessage Callback from " & .MsgSource)
                         oCallback.xAPMessage(oXAPMsg)

@@ -67,6 +67,11 @@ Friend Class XapDatabase
         ' Set last so that xAPMessage drops everything until startup has finished.
         gInitComplete = True
 
+        ' Data storage: periodic rows every DataCollectionInterval minutes, HighRate rows every
+        ' DataCollectionInterval2 seconds.
+        Timer2 = New Timer With {.Interval = CInt(Val(hs.GetIniSetting("DataCollection", "DataCollectionInterval", "5", "syvaVex.ini")) * 60000), .Enabled = True}
+        Timer3 = New Timer With {.Interval = CInt(Val(hs.GetIniSetting("DataCollection", "DataCollectionInterval2", "15", "syvaVex.ini")) * 1000), .Enabled = True}
+
 FormLoadExit:
         Exit Sub
 
@@ -133,6 +138,14 @@ FormLoadARrror:
 
 
     End Function
+
+    Private Sub Timer2_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer2.Tick
+        Database.StoreData(False)
+    End Sub
+
+    Private Sub Timer3_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Timer3.Tick
+        Database.StoreData(True)
+    End Sub
 
     Public Function GetEmbeddedIcon(ByVal strName As String) As Icon
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
@@ -205,6 +218,7 @@ FormLoadARrror:
             Case "\stat"
                 spages = xapASP.StatusPage(oRequest)
             Case "\tray"
+                spages = hs.TrayPage(oRequest)
             Case "\mess"
                 spages = MessageASP.MessagePage(oRequest)
             Case "\help"
