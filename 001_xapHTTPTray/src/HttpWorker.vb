@@ -185,7 +185,7 @@ Public Class HttpWorker
         Dim sBase As String = Path.GetFullPath(gHomeseerPath & "\HTML")
         sPath = Path.GetFullPath(sBase & "\" & sPath.TrimStart("\"c))
 
-        If Not sPath.StartsWith(sBase.TrimEnd("\"c) & "\", StringComparison.OrdinalIgnoreCase) Then
+        If Not sPath.StartsWith(sBase.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
             Return Nothing
         End If
 

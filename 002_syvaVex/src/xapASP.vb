@@ -846,7 +846,7 @@ L1:     hsWritelog("syvaVex", "AddType") '640
 
 
         If bTemp And Not gLockIni Then
-            hs.SaveINISetting("DataCollection", "LockIni", """" & gLockIni & """", "syvaVex.ini")
+            hs.SaveINISetting("DataCollection", "LockIni", """" & bTemp & """", "syvaVex.ini")
             hs.FlushIniCache()
         ElseIf Not bTemp And gLockIni Then
             gLockIni = bTemp
