@@ -23,8 +23,11 @@ Public Class StartAndXapTests
 
             peer.Send(run.XapPort, XapText("Config.Set", "Config.Group", "Group=DataCollection", "Key=Background", "Value=Navy", "File=syvaVex.ini"))
             peer.Send(run.XapPort, XapText("Config.Set", "Config.Group", "Group=Interface", "Key=BroadcastAddress", "Value=127.0.0.9", "File=branelorXap.ini"))
-            peer.Send(run.XapPort, XapText("Config.Query", "Config.Group", "Group=DataCollection", "Key=Background", "File=syvaVex.ini"))
-            Assert.NotNull(peer.WaitFor("Config.Notification", "Key=Background", "Value=Navy"))
+            ' Asked again until the answer comes: the two messages may be handled on two threads.
+            Assert.True(WaitUntil(Function()
+                                      peer.Send(run.XapPort, XapText("Config.Query", "Config.Group", "Group=DataCollection", "Key=Background", "File=syvaVex.ini"))
+                                      Return peer.Matching("Config.Notification", "Key=Background", "Value=Navy").Count > 0
+                                  End Function))
             peer.Send(run.XapPort, XapText("Config.Query", "Config.Group", "Group=Interface", "Key=BroadcastAddress", "File=branelorXap.ini"))
             Assert.NotNull(peer.WaitFor("Config.Notification", "Key=BroadcastAddress", "Value=127.0.0.1"))
 

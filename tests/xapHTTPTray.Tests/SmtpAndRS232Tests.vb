@@ -87,7 +87,7 @@ Public Class RS232Tests
         AddHandler rs.RS232DataArrival, Sub(s, e) received.Enqueue(e.Data)
 
         Assert.True(rs.OpenRS232Port(sPort))
-        Assert.True(bConnected)
+        Assert.True(WaitUntil(Function() bConnected))
         Dim peer As Socket = bridge.AcceptSocket()
         peer.ReceiveTimeout = 10000
 
@@ -102,7 +102,7 @@ Public Class RS232Tests
         Assert.True(WaitUntil(Function() bridge.Pending()))
         peer = bridge.AcceptSocket()
         peer.ReceiveTimeout = 10000
-        Assert.True(rs.RS232PortIsOpen())
+        Assert.True(WaitUntil(Function() rs.RS232PortIsOpen()))
 
         ' Once Shutdown is set, closing the port leaves it closed.
         rs.Shutdown = True
