@@ -6,24 +6,18 @@ Module Database
 
     Private Const TIME_FIELD As String = "Time"
 
-    Private Function Setting(ByVal sKey As String) As String
-        Return Replace(hs.GetIniSetting("DataCollection", sKey, "", "syvaVex.ini"), Chr(34), "")
-    End Function
-
     Private Function Open() As DbConnection
         Dim cn As DbConnection
-        Dim sDatabase As String = Setting("Database")
-        Select Case Setting("UseSQL")
+        Dim sDatabase As String = IniValue("Database")
+        Select Case IniValue("UseSQL")
             Case "3"
                 cn = New Mono.Data.Sqlite.SqliteConnection("Data Source=" & sDatabase)
             Case "2"
-                cn = New MySqlConnector.MySqlConnection("Server=" & Setting("SQLSource") & ";Database=" & sDatabase & ";User ID=" & Setting("SQLUsername") & ";Password=" & Setting("SQLPassword"))
+                cn = New MySqlConnector.MySqlConnection("Server=" & IniValue("SQLSource") & ";Database=" & sDatabase & ";User ID=" & IniValue("SQLUsername") & ";Password=" & IniValue("SQLPassword"))
             Case "1"
-                If Setting("SQLUsername") = "" And Setting("SQLPassword") = "" Then
-                    cn = New System.Data.SqlClient.SqlConnection("Data Source=" & Setting("SQLSource") & ";Initial Catalog=" & sDatabase & ";Integrated Security=SSPI")
-                Else
-                    cn = New System.Data.SqlClient.SqlConnection("Data Source=" & Setting("SQLSource") & ";Initial Catalog=" & sDatabase & ";User ID=" & Setting("SQLUsername") & ";Password=" & Setting("SQLPassword"))
-                End If
+                ' Blank user and password mean integrated security.
+                cn = New System.Data.SqlClient.SqlConnection("Data Source=" & IniValue("SQLSource") & ";Initial Catalog=" & sDatabase & ";" &
+                    If(IniValue("SQLUsername") = "" And IniValue("SQLPassword") = "", "Integrated Security=SSPI", "User ID=" & IniValue("SQLUsername") & ";Password=" & IniValue("SQLPassword")))
             Case Else
                 cn = New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & sDatabase)
         End Select

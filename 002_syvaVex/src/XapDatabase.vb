@@ -69,8 +69,8 @@ Friend Class XapDatabase
 
         ' Data storage: periodic rows every DataCollectionInterval minutes, HighRate rows every
         ' DataCollectionInterval2 seconds.
-        Timer2 = New Timer With {.Interval = CInt(Val(hs.GetIniSetting("DataCollection", "DataCollectionInterval", "5", "syvaVex.ini")) * 60000), .Enabled = True}
-        Timer3 = New Timer With {.Interval = CInt(Val(hs.GetIniSetting("DataCollection", "DataCollectionInterval2", "15", "syvaVex.ini")) * 1000), .Enabled = True}
+        Timer2 = New Timer With {.Interval = CInt(Val(IniValue("DataCollectionInterval", "5")) * 60000), .Enabled = True}
+        Timer3 = New Timer With {.Interval = CInt(Val(IniValue("DataCollectionInterval2", "15")) * 1000), .Enabled = True}
 
 FormLoadExit:
         Exit Sub

@@ -24,7 +24,7 @@ Module xAPModule
         Return If(b, "1", "0")
     End Function
 
-    Private Function IniValue(ByVal sKey As String, ByVal sDefault As String) As String
+    Public Function IniValue(ByVal sKey As String, Optional ByVal sDefault As String = "") As String
         Return Replace(hs.GetIniSetting("DataCollection", sKey, sDefault, "syvaVex.ini"), Chr(34), "")
     End Function
 
