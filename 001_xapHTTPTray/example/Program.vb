@@ -43,6 +43,7 @@ Module Program
         Dim sPort As String = args(0)
         Dim sLine As String
 
+        hs.GetAppPath()
         hs.Startup(New Host())
         AddHandler rs.RS232DataArrival, Sub(sender, e) Console.WriteLine("RS232: " & e.Data)
         rs.Baud = 9600
@@ -56,6 +57,7 @@ Module Program
         rs.Shutdown = True
         rs.CloseRS232Port()
         hs.Shutdown()
+        End
     End Sub
 
 End Module
