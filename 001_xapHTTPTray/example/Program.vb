@@ -51,7 +51,11 @@ Module Program
 
         sLine = Console.ReadLine()
         Do While sLine IsNot Nothing
-            rs.RS232SendData(sLine & vbCrLf)
+            If rs.RS232PortIsOpen() Then
+                rs.RS232SendData(sLine & vbCrLf)
+            Else
+                Console.WriteLine("RS232 port " & sPort & " is not open")
+            End If
             sLine = Console.ReadLine()
         Loop
         rs.Shutdown = True
