@@ -44,6 +44,7 @@ Public Class Application
                 Dim gTCPServerDebug As String
                 ' Slashes, colons and commas from Now are replaced so the timestamp forms a legal
                 ' file name, giving one debug file per startup.
+                CreateFolders(GetAppPath() & "\Data\" & PLUGIN_NAME)
                 gTCPServerDebug = gHomeseerPath & "\Data\" & PLUGIN_NAME & "\" & PLUGIN_NAME & "_TCPServerDebug" & Replace(Replace(Replace(Now, "/", "_"), ":", "_"), ",", "") & ".txt"
                 If File.Exists(gTCPServerDebug) Then File.Delete(gTCPServerDebug)
                 TCPtso = New tsoNet(gTCPServerDebug)
@@ -324,6 +325,7 @@ Public Class Application
             bBusyWithReceivedMessage = False
         Catch Ex As Exception
             Call hsWritelogFileEx(PLUGIN_NAME, "Main OnMessage", Ex.Message)
+            bBusyWithReceivedMessage = False
         End Try
     End Sub
 
@@ -368,8 +370,8 @@ Public Class Application
 
             For i = 0 To LastIniUbound
                 If LastIniFile(i) = sIniFileL Then
-                    'Get last write time for file 
-                    LastWriteTime = FileDateTime(sIniFilePath)
+                    'Get last write time for file; a file not yet on disk keeps the cached copy
+                    If File.Exists(sIniFilePath) Then LastWriteTime = FileDateTime(sIniFilePath)
                     ' A newer file on disk replaces the cached copy only on reads. On writes the
                     ' date is still advanced, so the in-memory edits survive and that disk change
                     ' is not loaded later.

@@ -329,6 +329,8 @@ Public Class tsoNet
 		Catch ex As System.IO.FileNotFoundException
 			'-- logging of the exception
 			hsWritelog(XapAppModule.PLUGIN_NAME, "tsoNet ReadAll " & ex.Message)
+		Finally
+			If OpenFileStream IsNot Nothing Then OpenFileStream.Close()
 		End Try
 
 		' Only FileNotFoundException is caught, and it returns "". Other I/O errors reach the

@@ -41,6 +41,7 @@ Public Class HTTPServer
             'and unmanaged resources.
             If disposing Then
                 'Dispose managed resources.
+                If listener IsNot Nothing Then listener.Close()
             End If
 
             'Release unmanaged resources. If disposing is false, 

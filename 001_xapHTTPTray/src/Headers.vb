@@ -284,6 +284,7 @@ Module Headers
                 LinkBar.Add("<td>")
                 LinkBar.Add(TimeOfDay)
                 LinkBar.Add("</td>")
+                numcells = numcells + 1
                 If (True) Then
                     LinkBar.Add("<td nowrap><img src=""/")
                     LinkBar.Add(PLUGIN_NAME)
@@ -379,6 +380,8 @@ Module Headers
             Dim position As Integer
             s = oRequest("Host")
             If (s = "") Then s = oRequest("Referer")
+            ' A Referer is a whole address: keep its host and port only.
+            If InStr(s, "//") > 0 Then s = Split(Mid(s, InStr(s, "//") + 2), "/")(0)
             ServerInfo(0) = Trim(s)
             ServerInfo(1) = "80"
             If (s <> "") Then

@@ -26,7 +26,7 @@ Public Class HttpWorker
 
             worker = New HttpWorker
 
-            listener.BeginGetContext( _
+            If listener.IsListening Then listener.BeginGetContext( _
            New AsyncCallback(AddressOf worker.Handle), listener)
 
         End Try
@@ -53,7 +53,7 @@ Public Class HttpWorker
             Dim identity As HttpListenerBasicIdentity = CType(context.User.Identity, HttpListenerBasicIdentity)
 
             ' Step 4: Validate the user name and password against the configured login.
-            If (LCase(identity.Name) = LCase(gLoginUserName)) And (LCase(identity.Password) = LCase(gLoginPassword)) Then
+            If (LCase(identity.Name) = LCase(gLoginUserName)) And (identity.Password = gLoginPassword) Then
                 Return True
             End If
         End If
@@ -134,6 +134,8 @@ Public Class HttpWorker
         Catch ex As Exception
 
             hsWritelogEx(PLUGIN_NAME, "ProcessURI ", ex.Message)
+            Context.Response.StatusCode = 500
+            Context.Response.Close()
 
         End Try
     End Sub
@@ -192,7 +194,7 @@ Public Class HttpWorker
         Return sPath
     End Function
 
-    Private Sub SendString(ByVal Context As System.Net.HttpListenerContext, ByVal sText As String)
+    Private Sub SendString(ByVal Context As System.Net.HttpListenerContext, ByVal sText As String, Optional ByVal sType As String = "text/html; charset=utf-8")
         Dim bByte() As Byte
         Dim Response As HttpListenerResponse
         Dim OutputStream As Stream
@@ -207,7 +209,7 @@ Public Class HttpWorker
 
             Response = Context.Response
             iErrStep = 10
-            Response.ContentType = "text/html"
+            Response.ContentType = sType
             iErrStep = 20
             Response.ContentLength64 = bByte.Length
             Response = Nothing
@@ -267,7 +269,7 @@ Public Class HttpWorker
 
                 Using fsText As FileStream = New FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Using srText As StreamReader = New StreamReader(fsText)
-                        SendString(Context, srText.ReadToEnd())
+                        SendString(Context, srText.ReadToEnd(), System.Web.MimeMapping.GetMimeMapping(sFile))
                         srText.Close()
                     End Using
                     fsText.Close()
@@ -324,7 +326,7 @@ Public Class HttpWorker
                 iErrStep = 40
 
                 iErrStep = 50
-                Response.ContentType = "image/" & Microsoft.VisualBasic.Right(sFile, 3)
+                Response.ContentType = System.Web.MimeMapping.GetMimeMapping(sFile)
 
                 iErrStep = 60
                 Response.ContentLength64 = bys.Length

@@ -541,7 +541,7 @@ Public Class RS232
     ''' <remarks></remarks>
     Private Sub Shutdown_Socket()
         If RS232Winsock Is Nothing = False Then
-            If RS232Winsock.State = WinsockStates.Connected Then
+            If RS232Winsock.State <> WinsockStates.Closed Then
                 RS232Winsock.Close()
                 RS232Winsock = Nothing
             End If
@@ -574,6 +574,8 @@ Public Class RS232
                 ' Try up to 5 seconds to establish a connection
                 With Me.RS232Winsock
                     If Not .State = WinsockStates.Connected Then
+                        ' A flag left from a dropped connection must not count for this one.
+                        bRS232PortOpened = False
                         .Close()
 
                         ' The socket is reconnected only once its state reaches Closed. If it is
@@ -670,7 +672,7 @@ Public Class RS232
 
         bRS232PortOpened = True
         If iConnectCountNet >= 5 Then hsWritelog(PLUGIN_NAME, "RS232 TCP Connection has been reestablished")
-        gConnectCountNet = 0
+        iConnectCountNet = 0
 
         OnConnected(e)
     End Sub
@@ -690,6 +692,7 @@ Public Class RS232
 
         If bShutdown = False Then
             If DebugLog Then hsWritelogFile(PLUGIN_DEBUG, "RS232_Socket Error=" & e.Message)
+            iConnectCountNet += 1
             RS232Winsock.Close()
             ' Reconnects on the thread that raised the error and blocks it for the whole connect
             ' wait. The error itself is not passed on through ErrorReceived.

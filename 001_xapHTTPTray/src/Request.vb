@@ -81,11 +81,13 @@ Imports System.IO
                     ' Decode.
                     .Value = r.QueryString.Item(x)
                 End With
-                QueryStringCollection.Add(x, xKeyValue)
+                ' A bare flag without "=" has no key and is skipped, as GetKeyValue does.
+                If x IsNot Nothing Then QueryStringCollection.Add(x, xKeyValue)
             Next
         End If
         VariablesCollection.Add("User-Agent", r.UserAgent)
         VariablesCollection.Add("Host", r.Headers("host"))
+        sRemoteIP = r.RemoteEndPoint.Address.ToString
         r = Nothing
     End Sub
 
@@ -138,20 +140,8 @@ Imports System.IO
                     Case "http_user_agent"
                         Return If(VariablesCollection.ContainsKey("User-Agent"), VariablesCollection.Item("User-Agent"), "")
                     Case "remote_addr"
-                        If VariablesCollection.ContainsKey("Host") Then
-
-                            ss = VariablesCollection.Item("Host")
-                            i = InStr(ss, ":")
-                            If i > 0 Then
-                                ' Returns the Host header up to its first colon, e.g.
-                                ' "localhost:8080" gives "localhost".
-                                Return Microsoft.VisualBasic.Left(ss, i - 1)
-                            Else
-                                Return ss
-                            End If
-                        Else
-                            Return ""
-                        End If
+                        ' The client's address, set by GetRequest or the remoteip property.
+                        Return If(sRemoteIP, "")
                     Case Else
                         Return If(VariablesCollection.ContainsKey(sVar), VariablesCollection.Item(sVar), "")
                 End Select
@@ -274,7 +264,7 @@ Imports System.IO
             If j = 0 Then
                 Exit Sub
             End If
-            s = Decode(Left(sData, j - 1))
+            s = Left(sData, j - 1)
 
             i = InStr(s, " ")
             If i = 0 Then
@@ -284,11 +274,11 @@ Imports System.IO
 
             ' The page is the text between the first space and the space before "HTTP/". For "GET
             ' /a?x=1 HTTP/1.1", i=4 and j=12, so Mid(s, 5, 6) gives "/a?x=1".
-            j = InStr(i, s, "HTTP/", vbTextCompare)
+            j = InStrRev(s, "HTTP/", , vbTextCompare)
             If j = 0 Then
                 Exit Sub
             End If
-            sPage = Decode(Mid(s, i + 1, j - i - 2))
+            sPage = Mid(s, i + 1, j - i - 2)
             ' Processing of orphan value from a previous transmission - very very unlikely to occur, but included none-the-less
             ' Look for query in page name
             i = InStr(sPage, "?")
@@ -302,6 +292,8 @@ Imports System.IO
             Else
                 s = ""
             End If
+            ' Only the path is decoded here; query values are decoded once, by GetKeyValue.
+            sPage = Decode(sPage)
             sPayload = ""
             ' Look for end of header
             i = InStr(j, sData, vbCrLf & vbCrLf)
@@ -311,7 +303,7 @@ Imports System.IO
 
             Else
                 sHeader = Mid(sData, j, i - j)
-                l = Len(sData) - i - 5
+                l = Len(sData) - i - 3
                 If l > 0 Then
                     sPayload = Mid(sData, i + 4, Len(sData) - i - 3)
                     If Right(sPayload, 2) = vbCrLf Then sPayload = Microsoft.VisualBasic.Left(sPayload, Len(sPayload) - 2)
@@ -427,7 +419,7 @@ Imports System.IO
         Dim i As Integer
         Dim k As Integer
         Dim j As Integer
-        Dim t As String
+        Dim bytes As New List(Of Byte)
         Dim u As String
         Try
 
@@ -440,17 +432,22 @@ Imports System.IO
                 Do While i > 0
 
                     ' Byte values less than 32 are replaced by a space
-                    j = (InStr(hexchars, Mid(u, i + 1, 1)) - 1) * 16
-                    ' Uppercase hex digits only, e.g. "%41": 4*16 + 1 = 65, giving "A".
-                    j = j + InStr(hexchars, Mid(u, i + 2, 1)) - 1
+                    j = (InStr(1, hexchars, Mid(u, i + 1, 1), vbTextCompare) - 1) * 16
+                    ' Hex digits in either case, e.g. "%41": 4*16 + 1 = 65, giving "A".
+                    j = j + InStr(1, hexchars, Mid(u, i + 2, 1), vbTextCompare) - 1
                     If j < 32 Then j = 32
-                    t = Chr(j)
+                    ' Escapes in a row are the bytes of one UTF-8 text and are decoded together.
+                    If i > k Then
+                        .Add(System.Text.Encoding.UTF8.GetString(bytes.ToArray()))
+                        bytes.Clear()
+                    End If
                     .Add(Mid(u, k, i - k))
-                    .Add(t)
+                    bytes.Add(CByte(j))
                     ' k marks the start of unconsumed text, just after the three-character escape.
                     k = i + 3
                     i = InStr(k, u, "%")
                 Loop
+                .Add(System.Text.Encoding.UTF8.GetString(bytes.ToArray()))
                 If Len(u) >= k Then .Add(Mid(u, k))
                 Return .Value
             End With

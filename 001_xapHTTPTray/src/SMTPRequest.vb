@@ -227,14 +227,14 @@ Public Class SMTPRequest
                 'throw away
                 Exit Sub
             End If
-            sTemp = Decode(Left(sData, j - 1)) 'first line
+            sTemp = Left(sData, j - 1) 'first line
             i = InStr(sTemp, " ")
             If i = 0 Then
                 'throw away
                 Exit Sub
             End If
             sMethod = Left(sTemp, i - 1)
-            j = InStr(i, sTemp, "HTTP", CompareMethod.Text)
+            j = InStrRev(sTemp, "HTTP", , CompareMethod.Text)
             If j = 0 Then
                 'throw away
                 Exit Sub
@@ -242,7 +242,7 @@ Public Class SMTPRequest
             ' The page is the text between the first space and the space before "HTTP". Example:
             ' "GET /tray?x=1 HTTP/1.1" gives i=4 and j=15, so Mid takes 9 characters from position
             ' 5, giving "/tray?x=1".
-            sPage = Decode(Mid(sTemp, i + 1, j - i - 2))
+            sPage = Mid(sTemp, i + 1, j - i - 2)
             i = InStr(sPage, "?")
             If i > 0 Then 'there is a query string
                 sTemp = Mid(sPage, i)
@@ -254,6 +254,8 @@ Public Class SMTPRequest
             Else
                 sTemp = ""
             End If
+            ' Only the path is decoded here; query values are decoded once, by GetKeyValue.
+            sPage = Decode(sPage)
             sPayload = "" 'clear the payload
 
             'now find the header and payload within the data
@@ -263,9 +265,8 @@ Public Class SMTPRequest
             Else
                 sHeader = Mid(sData, j, i - j)
                 'there is a payload:
-                If Len(sData) - i - 5 > 0 Then
-                    ' Only a body longer than two characters is kept. It starts after the blank
-                    ' line and runs to the end of the data.
+                If Len(sData) - i - 3 > 0 Then
+                    ' The body starts after the blank line and runs to the end of the data.
                     sPayload = (Mid(sData, i + 4, Len(sData) - i - 3))
                 End If
             End If
@@ -277,10 +278,9 @@ Public Class SMTPRequest
                 ' Index 0 is the rest of the request line, so header lines start at 1.
                 For i = 1 To iMax
                     sVar2 = Split(sVar(i), ": ")
-                    ' Only lines that split into exactly two parts on ": " are kept. A repeated
-                    ' header name makes Add throw, and the empty catch then stops reading further
-                    ' headers.
-                    If UBound(sVar2) = 1 Then
+                    ' Only lines that split into exactly two parts on ": " are kept; a repeated
+                    ' header name keeps its first value.
+                    If UBound(sVar2) = 1 AndAlso Not VariablesCollection.ContainsKey(sVar2(0)) Then
                         VariablesCollection.Add(sVar2(0), sVar2(1))
                     End If
                 Next
@@ -366,7 +366,7 @@ Public Class SMTPRequest
     Public Function Decode(ByRef s As String) As String
         Dim i, j, iCharCode As Integer
         Dim sBuffer As String
-        Dim oneCharacter As String
+        Dim bytes As New List(Of Byte)
         Dim fs As FastString
         Try
             fs = New FastString
@@ -380,18 +380,23 @@ Public Class SMTPRequest
                 j = 1
                 Do While i > 0
                     ' Two hex digits give the code: "%41" is 4*16+1 = 65. Digits are looked up in
-                    ' hexchars, which holds upper-case letters only.
-                    iCharCode = InStr(hexchars, Mid(sBuffer, i + 1, 1)) - 1
-                    iCharCode = iCharCode * 16 + (InStr(hexchars, _
-                        Mid(sBuffer, i + 2, 1)) - 1)
+                    ' hexchars in either case.
+                    iCharCode = InStr(1, hexchars, Mid(sBuffer, i + 1, 1), CompareMethod.Text) - 1
+                    iCharCode = iCharCode * 16 + (InStr(1, hexchars, _
+                        Mid(sBuffer, i + 2, 1), CompareMethod.Text) - 1)
                     If iCharCode < 32 Then iCharCode = 32 ' translate control to space
-                    oneCharacter = Chr(iCharCode)
+                    ' Escapes in a row are the bytes of one UTF-8 text and are decoded together.
+                    If i > j Then
+                        .Add(System.Text.Encoding.UTF8.GetString(bytes.ToArray()))
+                        bytes.Clear()
+                    End If
                     .Add(Mid(sBuffer, j, i - j))
-                    .Add(oneCharacter)
+                    bytes.Add(CByte(iCharCode))
                     ' Skips the percent sign and its two digits before searching again.
                     j = i + 3
                     i = InStr(j, sBuffer, "%")
                 Loop
+                .Add(System.Text.Encoding.UTF8.GetString(bytes.ToArray()))
                 If Len(sBuffer) >= j Then .Add(Mid(sBuffer, j))
                 Decode = .Value
             End With

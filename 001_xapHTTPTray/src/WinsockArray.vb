@@ -141,7 +141,7 @@ Public Class WinsockArray
             iStart = InStr(sItemData, "boundry=""", CompareMethod.Text)
             If iStart > 0 AndAlso InStr(sItemData, "MIME-Version:") > 0 Then
                 oSMTP.State = SMTP_MIME
-                iStart = iStart + "boundry_".Length
+                iStart = iStart + "boundry=""".Length
                 iEnd = InStr(iStart, sItemData, """", CompareMethod.Binary)
                 If iEnd > 0 Then
                     oSMTP.Boundry = Mid(sItemData, iStart, iEnd - iStart)
@@ -159,8 +159,7 @@ Public Class WinsockArray
             DoSMTPResponse(sResponse)
 
         Catch ex As Exception
-            ' Exceptions are swallowed and get logged only when TCP debugging is on.
-            If bTCPDebug Then hsWritelogEx(XapAppModule.PLUGIN_DEBUG, "socket_DataArrival ", ex.Message)
+            hsWritelogEx(XapAppModule.PLUGIN_DEBUG, "socket_DataArrival ", ex.Message)
         End Try
     End Sub
 

@@ -49,7 +49,7 @@ Module xAPModule
                     ElseIf .CompareClass("WDT.Echo") Then
                         'source reset our wdt with this message so respond
                         sPattern = LCase(.GetItem("Echo.Query", "Query"))
-                        If sPattern <> "Unknown" Then SendXap(.MsgSource, "WDT.Echo", "Echo.Response", "Response" & Chr(1) & sPattern, "", "")
+                        If sPattern <> "unknown" Then SendXap(.MsgSource, "WDT.Echo", "Echo.Response", "Response" & Chr(1) & sPattern, "", "")
                     ElseIf .CompareClass("Time.Today") Then
                         gSunrise = .GetItem("Time.Today", "Sunrise")
                         gSunset = .GetItem("Time.Today", "Sunset")
@@ -132,7 +132,7 @@ Module xAPModule
         Try
             Dim ssNumber(3) As String
             Dim i As Short
-            Dim iValue As Short
+            Dim iValue As Integer
             i = Len(sNumber)
             If i < 1 Or i > 4 Then
                 FromHex = -1

@@ -74,7 +74,6 @@ Public Class xAP2
             ' The handler restarts the timer itself, so each minute counts from the end of the
             ' last tick and ticks never overlap.
             .AutoReset = False
-            AddHandler HeartbeatTimer.Elapsed, AddressOf HeartbeatTimer_Elapsed
         End With
 
         xAPResponseTimer = New System.Timers.Timer
@@ -87,8 +86,8 @@ Public Class xAP2
             ' not processed.
             ReceiveCollection = Nothing
 
-            Me.UDP_Receive.Dispose()
-            Me.UDP_Send.Dispose()
+            Me.UDP_Receive?.Dispose()
+            Me.UDP_Send?.Dispose()
 
             gXAPLoaded = False
 
@@ -154,8 +153,9 @@ Public Class xAP2
 
             Return iReturnPort
         Catch Ex As Exception
-            ' A return of 0 means setup failed before the port was read, though gXAPLoaded is
-            ' already True.
+            ' A return of 0 means setup failed before the port was read.
+            gXAPLoaded = False
+            Call hsWritelogFileEx(PLUGIN_NAME, "xAP Init", Ex.Message)
             Return iReturnPort
         End Try
     End Function
@@ -306,6 +306,7 @@ Public Class xAP2
 
         Catch err As Exception
             Call hsWritelogFileEx(PLUGIN_NAME, "ProcessReceivedMessage", err.Message)
+            Me.bBusyWithReceivedMessage = False
         End Try
     End Sub
 

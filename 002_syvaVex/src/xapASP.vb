@@ -581,7 +581,6 @@ L1:     hsWritelog("syvaVex", "FilterPulldown") '220
                                     sSource = Mid(sSource, iPointer + 1) '2341
                                     oRow.Item("Sub6") = sSource & sSubAddress '2381
                                 Else
-                                    oRow.Item("Sub5") = "" '2401
                                     oRow.Item("Sub6") = "" '2421
                                 End If
                             Else
@@ -759,7 +758,7 @@ L1:     hsWritelog("syvaVex", "AddDatabase")
             .Append(hs.FormatCell("<input type='checkbox' name='DebugLog' value='1'" & sColor1 & ">&nbsp;Debug&nbsp;", "TABLEROWODD", "1", "Center")) '600
             '610
 
-            .Append("</tr><Table>")
+            .Append("</tr></Table>")
         End With        '620
 
 L0:     Exit Sub   '630
@@ -787,11 +786,12 @@ L1:     hsWritelog("syvaVex", "AddMisc") '640
                 If iCount = 0 Then .Append("</tr><tr>")
             Next
 
+            If iCount = 0 Then iCount = 3 ' the last row is already full
             For x = iCount To 2
                 .Append(hs.FormatCell("&nbsp;", sColor, "1", "Right"))
                 .Append(hs.FormatCell("&nbsp;", sColor, "1", "Right"))
             Next            '610
-            .Append("</tr><Table>")
+            .Append("</tr></Table>")
         End With        '620
 
 L0:     Exit Sub '630
@@ -922,6 +922,10 @@ L1:     hsWritelog("syvaVex", "AddType") '640
             sFilter = oRequest.Form("Alias") & oRequest.Form("Value") & oRequest.Form("Received") & oRequest.Form("A1") & oRequest.Form("A2") & oRequest.Form("A3") & oRequest.Form("A4-E1") & oRequest.Form("A5-E1") & oRequest.Form("A6-E1") & oRequest.Form("E2") & oRequest.Form("E3") & oRequest.Form("E4") & oRequest.Form("E5") & oRequest.Form("E6") & oRequest.Form("Discrete") & oRequest.Form("UID") & oRequest.Form("Source") & oRequest.Form("Reject") & oRequest.Form("HighRate") & oRequest.Form("Detected") & oRequest.Form("View") & oRequest.Form("LastDate") & oRequest.Form("Accept")
 
 
+            ' The segment buttons and Discrete name their columns: A1 is Add1, E2 is Sub2.
+            If sFilter Like "A#*" Then sFilter = "Add" & Mid(sFilter, 2, 1)
+            If sFilter Like "E#" Then sFilter = "Sub" & Mid(sFilter, 2, 1)
+            If sFilter = "Discrete" Then sFilter = "Controllable"
             If sFilter <> "" Then
                 sSort = sFilter
                 If sSort = pSort Then

@@ -25,6 +25,7 @@ Public Module TestNet
                          Optional ByVal sServer As String = "127.0.0.1", Optional ByVal sPost As String = Nothing) As HttpReply
         Using c As New TcpClient(New IPEndPoint(IPAddress.Loopback, 0))
             c.Connect(sServer, port)
+            c.ReceiveTimeout = 30000
             Dim s As New StringBuilder
             s.Append(If(sPost Is Nothing, "GET ", "POST ") & sPath & " HTTP/1.0" & vbCrLf & "Host: " & sServer & ":" & port & vbCrLf)
             If sAuth IsNot Nothing Then s.Append("Authorization: Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(sAuth)) & vbCrLf)

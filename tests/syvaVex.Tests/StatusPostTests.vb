@@ -34,6 +34,9 @@ Public Class StatusPostTests
             ' The same column again sorts descending.
             sPage = Post(run, "&Value=Value")
             Assert.True(sPage.IndexOf(">73</td>") < sPage.IndexOf(">21.5</td>"))
+            ' A segment button sorts by its segment's column: E2 puts LEVEL before TEMPERATURE.
+            sPage = Post(run, "&E2=E2")
+            Assert.True(sPage.IndexOf(">73</td>") < sPage.IndexOf(">21.5</td>"))
 
             sPage = Post(run, "&SegmentFilter1=acme&Background=Navy")
             Assert.Contains(">21.5</td>", sPage)

@@ -56,7 +56,7 @@ Public Class LibraryHost
     End Function
 
     Public Function SendPage(ByVal oRequest As xapHTTPTray.Request, ByRef sPage As String) As String
-        Return "page " & sPage & " q=" & oRequest.QueryString("q")
+        Return "page " & sPage & " q=" & oRequest.QueryString("q") & " from " & oRequest("remote_addr")
     End Function
 
     Public Sub xAPMessage(ByVal oMessage As xapHTTPTray.XapMessage)

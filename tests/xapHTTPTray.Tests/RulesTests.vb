@@ -18,6 +18,10 @@ Public Class IniCacheTests
         host.App.ClearIniSection("Other", "cache.ini")
         Assert.Equal("4", host.App.GetIniSetting("Main", "d", "", "cache.ini"))
         Assert.DoesNotContain("d=4", File.ReadAllText(sFile))
+        ' A cached file that is no longer on disk keeps its own cache entry.
+        host.App.SaveINISetting("Main", "e", "5", "new.ini")
+        File.Delete(Path.Combine(host.Folder, "Config", "new.ini"))
+        Assert.Equal("5", host.App.GetIniSetting("Main", "e", "", "new.ini"))
 
         host.App.FlushIniCache()
         Assert.Equal("[Main]" & vbCrLf & "a=1" & vbCrLf & "b=2" & vbCrLf & "d=4" & vbCrLf, File.ReadAllText(sFile))
@@ -74,12 +78,20 @@ Public Class RequestTests
     <Fact>
     Public Sub ParsesRawRequests()
         Dim r As New xapHTTPTray.Request(0)
-        Assert.True(r.DoIt("GET /stat%41?a=1&b=x%41+y HTTP/1.1" & vbCrLf & "Host: here:81" & vbCrLf & vbCrLf))
+        Assert.True(r.DoIt("GET /stat%41?a=1&b=x%41+y&c=%26%3D%2541&d=%C2%B0C HTTP/1.1" & vbCrLf & "Host: here:81" & vbCrLf & vbCrLf))
         Assert.Equal("GET", r.Method)
         Assert.Equal("/statA", r.page)
         Assert.Equal("1", r.QueryString("a"))
         Assert.Equal("xA y", r.QueryString("b"))
-        Assert.Equal("here", r("remote_addr"))
+        Assert.Equal("&=%41", r.QueryString("c"))
+        Assert.Equal("°C", r.QueryString("d"))
+
+        ' The protocol is the last "HTTP" on the line, and values are decoded once.
+        Dim m As New xapHTTPTray.SMTPRequest(0)
+        Assert.True(m.DoIt("GET /tray?u=http%3A%2F%2Fh%2Fa%3Fb%3D1%26c%3D2&p=1%2B1 HTTP/1.1" & vbCrLf & vbCrLf))
+        Assert.Equal("/tray", m.Page)
+        Assert.Equal("http://h/a?b=1&c=2", m.QueryString("u"))
+        Assert.Equal("1+1", m.QueryString("p"))
 
         Dim p As New xapHTTPTray.Request(0)
         Assert.False(p.DoIt("POST /stat HTTP/1.1" & vbCrLf & "Content-Length: 12" & vbCrLf & vbCrLf & "a=1&b="))

@@ -111,6 +111,12 @@ Public Class RS232Tests
         Threading.Thread.Sleep(1500)
         Assert.False(bridge.Pending())
         Assert.False(rs.RS232PortIsOpen())
+
+        ' A link the bridge dropped is not taken as open when the port is opened again.
+        Assert.True(rs.OpenRS232Port(sPort))
+        bridge.AcceptSocket().Close()
+        Assert.True(WaitUntil(Function() Not rs.RS232PortIsOpen()))
         bridge.Stop()
+        Assert.False(rs.OpenRS232Port(sPort))
     End Sub
 End Class

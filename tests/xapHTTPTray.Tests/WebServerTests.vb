@@ -12,10 +12,13 @@ Public Class WebServerTests
 
         Dim page = Http(host.HttpPort, "/stat?q=x%20y")
         Assert.Equal(200, page.Status)
-        Assert.Equal("page \stat q=x y", page.Body)
+        Assert.Equal("page \stat q=x y from 127.0.0.1", page.Body)
+        ' A bare flag beside the pairs is no key.
+        Assert.Equal("page \stat q=x from 127.0.0.1", Http(host.HttpPort, "/stat?q=x&flag").Body)
 
         Dim css = Http(host.HttpPort, "/plain.css")
         Assert.Equal("body { color: red; }", css.Body)
+        Assert.Contains("Content-Type: text/css", css.Headers)
 
         Dim gif = Http(host.HttpPort, "/dot.gif")
         Assert.Contains("image/gif", gif.Headers)
@@ -30,7 +33,8 @@ Public Class WebServerTests
     Public Sub ClientsOutsideTheSubnetNeedTheLogin()
         Assert.Equal(401, Http(host.HttpPort, "/stat", sServer:="127.0.0.2").Status)
         Assert.Equal(401, Http(host.HttpPort, "/stat", "user:wrong", "127.0.0.2").Status)
-        Assert.Equal("page \stat q=", Http(host.HttpPort, "/stat", "user:secret", "127.0.0.2").Body)
+        Assert.Equal(401, Http(host.HttpPort, "/stat", "user:SECRET", "127.0.0.2").Status)
+        Assert.Equal("page \stat q= from 127.0.0.1", Http(host.HttpPort, "/stat", "user:secret", "127.0.0.2").Body)
         Assert.Equal(200, Http(host.HttpPort, "/tray", sServer:="127.0.0.2").Status)
         Assert.Equal(200, Http(host.HttpPort, "/stat").Status)
     End Sub
