@@ -132,8 +132,6 @@ Imports System.IO
     Default ReadOnly Property ServerVariables(ByVal sVar As String) As String
         Get
             ' -- implement an easy quickest way of reading HTTP header variables
-            Dim i As Integer
-            Dim ss As String
             Try
 
                 Select Case LCase(sVar)
