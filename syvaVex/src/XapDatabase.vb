@@ -16,11 +16,11 @@ Friend Class XapDatabase
         Application.Run(XapDatabase)
     End Sub
 
-    Public Sub xap1Wire_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+    Public Sub XapDatabase_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
         ' Any error during load is logged and load ends early, leaving gInitComplete False so
         ' incoming messages keep being ignored.
-        On Error GoTo FormLoadARrror
+        On Error GoTo FormLoadError
 
         ' A directory path with no backslash is taken as Linux, and every built path then uses
         ' "/".
@@ -75,7 +75,7 @@ Friend Class XapDatabase
 FormLoadExit:
         Exit Sub
 
-FormLoadARrror:
+FormLoadError:
         hsWritelogFile("syvaVex", "Main Load")
         Resume FormLoadExit
 
@@ -179,18 +179,17 @@ FormLoadARrror:
 
     Sub TraySelection(ByVal iLine As Short)
 
-        Dim blah
         Select Case iLine
-            Case 0 'syvaVex
+            Case 0 'double-click on the icon
 
-                blah = ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "stat", Nothing, SW_SHOWNORMAL)
+                ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "stat", Nothing, SW_SHOWNORMAL)
 
-            Case 1 'settings
-                blah = ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "stat", Nothing, SW_SHOWNORMAL)
+            Case 1 'syvaVex
+                ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "stat", Nothing, SW_SHOWNORMAL)
 
-            Case 2 'xap frame
+            Case 2 'Messages
 
-                blah = ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "mess", Nothing, SW_SHOWNORMAL)
+                ShellExecute(0, Nothing, "Iexplore", "http://localhost:" & gHTTPPort & slash & "mess", Nothing, SW_SHOWNORMAL)
 
 
             Case 3

@@ -158,7 +158,6 @@ L3:
 L4:
         hsWritelog("syvaVex", " CreateFolders " & sDrive)
         Resume L3
-        Resume Next
 
     End Sub
 

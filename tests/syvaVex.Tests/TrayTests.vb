@@ -11,7 +11,7 @@ Public Class TrayTests
         File.Copy(Path.Combine(SyvaVexRun.Stubs, "branelorXap.ini"), Path.Combine(sBin, "Config", "branelorXap.ini"), True)
         File.WriteAllText(Path.Combine(sBin, "Config", "syvaVex.ini"), "[DataCollection]" & vbCrLf & "HTTPPort=" & iPort & vbCrLf)
         Dim form As New XapDatabase()
-        form.xap1Wire_Load(form, EventArgs.Empty)
+        form.XapDatabase_Load(form, EventArgs.Empty)
         Assert.True(gInitComplete)
 
         Dim tray As Object = Type.GetType("xapHTTPTray.Headers, xapHTTPTray").GetField("oTray").GetValue(Nothing)
