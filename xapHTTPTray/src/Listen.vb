@@ -44,7 +44,7 @@ Friend Class Listen
             oSMTPListen = New Winsock
             oSMTPListen.LocalPort = CType(Val(gSMTPPort), Integer)
 
-            For iCount = 1 To 10
+            For iCount = 1 To NUMBER_OF_SMTP_SOCKETS
                 oSMTPSocket(iCount) = New WinsockArray(Me, iCount)
                 oSMTPSocket(iCount).OnConnectResponse = gOnConnectResponse
             Next iCount
@@ -52,7 +52,7 @@ Friend Class Listen
             iNumberOfOpenedSMTPSockets = 0
             ' Starting at 10, connections go to slots 9, 8 and so on down to 1, then 10, and the
             ' rotation repeats.
-            iNextSMTPSocket = 10
+            iNextSMTPSocket = NUMBER_OF_SMTP_SOCKETS
 
             SMTPContinueListening()
             If bTCPDebug Then
@@ -77,7 +77,7 @@ Friend Class Listen
                 TCPtso = Nothing
             End If
 
-            For iCount = 1 To 10
+            For iCount = 1 To NUMBER_OF_SMTP_SOCKETS
                 If Not oSMTPSocket(iCount) Is Nothing Then
                     If Not oSMTPSocket(iCount).Winsock.State = WinsockStates.Closed Then _
                                                 oSMTPSocket(iCount).Winsock.Close()
@@ -85,7 +85,7 @@ Friend Class Listen
             Next
 
             ' Slot 0 is cleared too, although setup fills only 1 to 10.
-            For iCount = 0 To 10
+            For iCount = 0 To NUMBER_OF_SMTP_SOCKETS
                 oSMTPSocket(iCount) = Nothing
             Next
 
@@ -95,11 +95,6 @@ Friend Class Listen
 
     End Sub
     Public Sub SMTPContinueListening()
-
-        If bNewSMTPSocket = False Then
-            Dim iSocket As Short = 0
-        End If
-
         oSMTPListen.Listen()
 
     End Sub
@@ -132,7 +127,7 @@ Friend Class Listen
             iOffset = iNextSMTPSocket
             iNextSMTPSocket = CType(iNextSMTPSocket - 1, Short)
 
-            If iNextSMTPSocket <= 0 Then iNextSMTPSocket = 10
+            If iNextSMTPSocket <= 0 Then iNextSMTPSocket = NUMBER_OF_SMTP_SOCKETS
 
             If bTCPDebug Then _
                         TCPtsoWriteLine("SMTPConnectionRequest: for socket " & _
@@ -142,7 +137,7 @@ Friend Class Listen
             ' Frees the slot five places back in the rotation ahead of later connections. Example:
             ' 3 - 5 = -2 wraps to 8.
             iOffset = CType(iOffset - 5, Short)
-            If iOffset <= 0 Then iOffset = CType((10 + iOffset), Short)
+            If iOffset <= 0 Then iOffset = CType((NUMBER_OF_SMTP_SOCKETS + iOffset), Short)
             If Not oSMTPSocket(iOffset).Winsock.State = WinsockStates.Closed Then
                 oSMTPSocket(iOffset).CloseDelayed()
                 If bTCPDebug Then _

@@ -9,8 +9,8 @@ Module TCPServerModule
     ''' VB array bounds are inclusive, so these arrays hold indexes 0 to 10, one more than
     ''' NUMBER_OF_SMTP_SOCKETS.
     ''' </summary>
-    Public oSMTPSocket(10) As WinsockArray
-    Private SMTPObject(10) As SMTP
+    Public oSMTPSocket(NUMBER_OF_SMTP_SOCKETS) As WinsockArray
+    Private SMTPObject(NUMBER_OF_SMTP_SOCKETS) As SMTP
     Public sServerMsg As String
     Public sRequestID As String
     Public gServerPath As String 'xapHtmlTray path
