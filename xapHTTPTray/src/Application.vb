@@ -363,7 +363,6 @@ Public Class Application
         Dim sIniFileL As String
 
         Try
-            If sIniFile = "False" Then sIniFile = sIniFile
             ' The cache is keyed by the lower-case name, while the path keeps the caller's casing.
             sIniFileL = LCase(sIniFile)
             sIniFilePath = gHomeseerPath & "\Config\" & sIniFile

@@ -74,7 +74,7 @@ Public Class HTTPServer
             listener.Start()
             For x = 0 To 49
                 Dim Worker As New HttpWorker
-                Dim OVERLAP As IAsyncResult = listener.BeginGetContext(AddressOf Worker.Handle, listener)
+                listener.BeginGetContext(AddressOf Worker.Handle, listener)
             Next x
         Catch ex As Exception
             hsWritelogEx(PLUGIN_NAME, "HTTP Server New ", ex.Message)
@@ -87,13 +87,13 @@ Public Class HTTPServer
         dic = gHomeseerPath & "\HTML\Cache"
         keywordFiles = Directory.GetFiles(dic, "*.*") 'load the keyword file names
         If (keywordFiles.Length > 0) Then
-400:        For Each KeyFile In keywordFiles
+            For Each KeyFile In keywordFiles
                 Try
                     System.IO.File.Delete(KeyFile)
                 Catch ex As Exception
                 End Try
-610:        Next
-620:
+            Next
+
         End If
     End Sub
     Public Shared Function AuthenticationSchemesForClient(ByVal request As HttpListenerRequest) As System.Net.AuthenticationSchemes

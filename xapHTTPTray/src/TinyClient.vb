@@ -202,7 +202,6 @@ Class TinyClient
         Try
             ' The abort surfaces in Receive as ThreadAbortException, which skips the restart.
             _ThreadReceive?.Abort()
-            _ThreadReceive?.Abort()
 
             If Not _UDPClient Is Nothing Then
                 ' Closing ends a receive blocked in the socket call, which an abort alone may not

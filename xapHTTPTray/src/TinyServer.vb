@@ -133,10 +133,8 @@ Public Class TinyServer : Implements IDisposable
                 .SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             End With
 
-            Dim Server_EndPoint As System.Net.IPEndPoint = Client
-
             ' The datagram is sent whole or the call throws.
-            sRes = _UDPClient.Send(_data, CType(_data.Length, Integer), Server_EndPoint)
+            sRes = _UDPClient.Send(_data, _data.Length, Client)
 
         Catch ex As Exception
             Throw ex

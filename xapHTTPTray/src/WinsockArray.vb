@@ -180,8 +180,6 @@ Public Class WinsockArray
             If oSMTP.State = SMTP_NULL Then
                 If oSMTPSocket(iIndex).Winsock.State <> WinsockStates.Closed Then oSMTPSocket(iIndex).Close()
             End If
-        Else
-            sResponse = sResponse
         End If
     End Sub
     Private Function ValidateLogin(ByRef sUserID As String) As Boolean
