@@ -14,7 +14,7 @@ Public Class FastString
         End Get
     End Property
 
-    Public Sub Reset_Renamed()
+    Public Sub Reset()
         sb.Length = 0
     End Sub
 End Class

@@ -135,7 +135,7 @@ Module Headers
                 x.Add(strAlign)
                 x.Add(""" ")
             End If
-            Result.Reset_Renamed()
+            Result.Reset()
             Result.Add("<td ")
             Result.Add(x.Value)
             Result.Add(">")
@@ -285,24 +285,22 @@ Module Headers
                 LinkBar.Add(TimeOfDay)
                 LinkBar.Add("</td>")
                 numcells = numcells + 1
-                If (True) Then
-                    LinkBar.Add("<td nowrap><img src=""/")
-                    LinkBar.Add(PLUGIN_NAME)
-                    LinkBar.Add("/sunrise.gif"" height=""25"" alt=""Sunrise is at ")
-                    LinkBar.Add(Sunrise)
-                    LinkBar.Add("."" align=""absmiddle"" border=""0""> <b>Sunrise:</b> ")
-                    LinkBar.Add(Sunrise)
-                    LinkBar.Add("</td>")
-                    numcells = numcells + 1
-                    LinkBar.Add("<td nowrap><img src=""/")
-                    LinkBar.Add(PLUGIN_NAME)
-                    LinkBar.Add("/sunset.gif"" height=""25"" alt=""Sunset is at ")
-                    LinkBar.Add(Sunset)
-                    LinkBar.Add("."" align=""absmiddle"" border=""0""> <b>Sunset:</b> ")
-                    LinkBar.Add(Sunset)
-                    numcells = numcells + 1
-                    LinkBar.Add("</td>")
-                End If
+                LinkBar.Add("<td nowrap><img src=""/")
+                LinkBar.Add(PLUGIN_NAME)
+                LinkBar.Add("/sunrise.gif"" height=""25"" alt=""Sunrise is at ")
+                LinkBar.Add(Sunrise)
+                LinkBar.Add("."" align=""absmiddle"" border=""0""> <b>Sunrise:</b> ")
+                LinkBar.Add(Sunrise)
+                LinkBar.Add("</td>")
+                numcells = numcells + 1
+                LinkBar.Add("<td nowrap><img src=""/")
+                LinkBar.Add(PLUGIN_NAME)
+                LinkBar.Add("/sunset.gif"" height=""25"" alt=""Sunset is at ")
+                LinkBar.Add(Sunset)
+                LinkBar.Add("."" align=""absmiddle"" border=""0""> <b>Sunset:</b> ")
+                LinkBar.Add(Sunset)
+                numcells = numcells + 1
+                LinkBar.Add("</td>")
 
                 LinkBar.Add("<td align=""right"" colspan=""1"">")
                 Dim imageurl As String
@@ -328,7 +326,7 @@ Module Headers
 
             strShowFooterLinks = strShowFooterMenuRow
 
-            s.Add(AddSprinklerLinks(oRequest, strBodyOnFinish))
+            s.Add(AddHeaderLinks(oRequest, strBodyOnFinish))
 
             XCustomHeader = s.Value
         Catch ex As Exception
@@ -337,7 +335,7 @@ Module Headers
         End Try
 
     End Function
-    Public Function AddSprinklerLinks(ByRef oRequest As Request, ByVal strLocalLinks As String) As String
+    Public Function AddHeaderLinks(ByRef oRequest As Request, ByVal strLocalLinks As String) As String
         Try
             Dim strFullPathToCustomFile As String
             Dim strFileContents As String
@@ -360,17 +358,17 @@ Module Headers
             strFileContents = FileContents(strFullPathToCustomFile)
             If (strLocalLinks <> "") Then strFileContents = strFileContents & "<br>" & strLocalLinks
             If (strFileContents = "") Then
-                AddSprinklerLinks = ""
+                AddHeaderLinks = ""
                 Exit Function
             End If
             ServerInfo = GetServerIP(oRequest)
             If ServerInfo(0) <> "" Then
                 strFileContents = Replace(strFileContents, "=""/", "=""http://" & ServerInfo(0) & ":" & ServerInfo(1) & "/")
             End If
-            AddSprinklerLinks = strFileContents
+            AddHeaderLinks = strFileContents
         Catch ex As Exception
-            hsWritelogEx(PLUGIN_NAME, "AddSprinklerLinks", ex.Message)
-            AddSprinklerLinks = ""
+            hsWritelogEx(PLUGIN_NAME, "AddHeaderLinks", ex.Message)
+            AddHeaderLinks = ""
         End Try
     End Function
     Public Function GetServerIP(ByRef oRequest As Request) As String()

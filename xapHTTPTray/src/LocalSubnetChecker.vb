@@ -98,12 +98,12 @@ Public Class LocalSubnetChecker
             Throw New ArgumentException("Lengths of IP address and Subnet mask do not match.")
         End If
 
-        Dim broadcastAddress() As Byte = New Byte(ipAdressBytes.Length - 1) {}
-        For i As Integer = 0 To broadcastAddress.Length - 1
-            broadcastAddress(i) = CByte(ipAdressBytes(i) And subnetMaskBytes(i))
+        Dim networkAddressBytes() As Byte = New Byte(ipAdressBytes.Length - 1) {}
+        For i As Integer = 0 To networkAddressBytes.Length - 1
+            networkAddressBytes(i) = CByte(ipAdressBytes(i) And subnetMaskBytes(i))
         Next
 
-        networkAddress = New IPAddress(broadcastAddress)
+        networkAddress = New IPAddress(networkAddressBytes)
 
         Return networkAddress
 

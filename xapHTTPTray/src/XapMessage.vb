@@ -300,7 +300,7 @@ Public Class XapMessage
     ''' </summary>
     Public Function Init(ByRef sMessage As String) As Short
         'clear string
-        fs.Reset_Renamed()
+        fs.Reset()
     End Function
     Public Property MsgClass() As String
         Get

@@ -478,8 +478,6 @@ Public Class xAP2
                 iFound = InStr(Temp(c), Chr(1))
                 If iFound > 0 Then
                     fXapMsg.AddItem(sSection, Left(Temp(c), iFound - 1), Mid(Temp(c), iFound + 1))
-                Else
-                    iFound = 0
                 End If
             Next
 
@@ -491,17 +489,17 @@ Public Class xAP2
                 ' it, so the measured length stays true.
                 fXapMsg.AddItem("Checksum", "Length", "~~~~")
 
-                Dim sMagicTime As String
-                Dim sConstructor As String
-                sMagicTime = fXapMsg.ToXap()
+                Dim sXapText As String
+                Dim sLength As String
+                sXapText = fXapMsg.ToXap()
 
                 ' The value is padded to four digits, so 312 becomes "0312". Lengths over 9999
                 ' keep only their last four digits.
-                sConstructor = Right("0000" & Len(sMagicTime), 4)
+                sLength = Right("0000" & Len(sXapText), 4)
 
-                sMagicTime = Replace(sMagicTime, "~~~~", sConstructor)
+                sXapText = Replace(sXapText, "~~~~", sLength)
 
-                SendToSocket(sMagicTime)
+                SendToSocket(sXapText)
 
             Else
                 SendToSocket(fXapMsg.ToXap)
