@@ -82,14 +82,14 @@ Public Class HTTPServer
     End Sub
     Private Sub ClearCache()
         Dim dic As String 'get the physical path of the directory
-        Dim keywordFiles() As String 'an array to hold the file names
-        Dim KeyFile As String 'an empty string that will be used as the variable 
+        Dim cacheFiles() As String 'an array to hold the file names
+        Dim cacheFile As String 'an empty string that will be used as the variable 
         dic = gHomeseerPath & "\HTML\Cache"
-        keywordFiles = Directory.GetFiles(dic, "*.*") 'load the keyword file names
-        If (keywordFiles.Length > 0) Then
-            For Each KeyFile In keywordFiles
+        cacheFiles = Directory.GetFiles(dic, "*.*") 'load the cached file names
+        If (cacheFiles.Length > 0) Then
+            For Each cacheFile In cacheFiles
                 Try
-                    System.IO.File.Delete(KeyFile)
+                    System.IO.File.Delete(cacheFile)
                 Catch ex As Exception
                 End Try
             Next

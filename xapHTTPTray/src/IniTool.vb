@@ -101,11 +101,11 @@ Class IniTool
 
 ' Replace the current list of headers and keys by reloading the file specified.
 
-  Public Sub ReplaceIniFile (ByRef sFileContents As String)
+  Public Sub ReplaceIniFile (ByRef sFilePath As String)
 
-    ' The argument is a path. The file is read while others may still write to it, then saved to
-    ' the path given to Load, not to this one.
-    Using fsIn as new FileStream (sFileContents, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+    ' The file is read while others may still write to it, then saved to the path given to Load,
+    ' not to this one.
+    Using fsIn as new FileStream (sFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
       Using sr as new StreamReader (fsIn)
          LoadFile (sr.ReadToEnd)
             sr.Close
@@ -234,7 +234,7 @@ Class IniTool
     Dim view As DataView
     Dim tabItems As DataTable
     Dim rowview As DataRowView
-    Dim sPox As String
+    Dim sLastHeader As String
     Dim sNewRow As String
 
     Try
@@ -268,7 +268,7 @@ Class IniTool
       End SyncLock
 
         tso.Clear
-        sPox = ""
+        sLastHeader = ""
         view = tabItems.DefaultView
         view.RowFilter = ""
         ' Sorting groups each section's keys, so every header line is written once.
@@ -277,12 +277,12 @@ Class IniTool
         For Each rowview In view
           ' The previous header starts empty, so keys with an empty header sort first and are
           ' written without a header line.
-          If Not sPox = rowview.Item("Header") Then
-            sPox = CType(rowview.Item("Header"), String)
-            tso.Writeline("[" & sPox & "]")
+          If Not sLastHeader = rowview.Item("Header") Then
+            sLastHeader = CType(rowview.Item("Header"), String)
+            tso.Writeline("[" & sLastHeader & "]")
           End If
           sKey = CType(rowview.Item("Key"), String)
-          sNewRow = sKey & "=" & dHeaders(sPox & "~" & sKey)
+          sNewRow = sKey & "=" & dHeaders(sLastHeader & "~" & sKey)
           tso.Writeline(sNewRow)
         Next
         tabItems = Nothing

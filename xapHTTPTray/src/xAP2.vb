@@ -30,8 +30,8 @@ Public Class xAP2
 
     Private bManagingReceiveCollection As Boolean = False
 
-    Private iReceiveMesssagesCount As Long
-    Private iProcessedMesssagesCount As Long
+    Private iReceiveMessagesCount As Long
+    Private iProcessedMessagesCount As Long
 
     ''' <summary>
     ''' Starts far in the past so the 30-second check passes if the timer fires before
@@ -60,8 +60,8 @@ Public Class xAP2
         BSCTimer = New System.Timers.Timer()
         BSCTimer.Stop()
 
-        MyClass.iReceiveMesssagesCount = 0
-        MyClass.iProcessedMesssagesCount = 0
+        MyClass.iReceiveMessagesCount = 0
+        MyClass.iProcessedMessagesCount = 0
 
         If Headers.DebugLog = True Then
             hsWritelog(PLUGIN_DEBUG, "xAP New")
@@ -281,7 +281,7 @@ Public Class xAP2
 
         Try
             ' This counts every incoming message, including those dropped below.
-            Me.iProcessedMesssagesCount += 1
+            Me.iProcessedMessagesCount += 1
 
             ' The first eight characters are compared in any case. Heartbeats start "xap-hbeat",
             ' so they are never queued.
