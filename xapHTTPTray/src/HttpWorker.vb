@@ -198,7 +198,6 @@ Public Class HttpWorker
         Dim bByte() As Byte
         Dim Response As HttpListenerResponse
         Dim OutputStream As Stream
-        Dim iErrStep As Integer
 
         Try
 
@@ -208,18 +207,14 @@ Public Class HttpWorker
 
 
             Response = Context.Response
-            iErrStep = 10
             Response.ContentType = sType
-            iErrStep = 20
             Response.ContentLength64 = bByte.Length
             Response = Nothing
 
             Try
 
                 OutputStream = Context.Response.OutputStream
-                iErrStep = 30
                 OutputStream.Write(bByte, 0, bByte.Length)
-                iErrStep = 40
                 OutputStream.Close()
                 OutputStream = Nothing
 
@@ -296,7 +291,6 @@ Public Class HttpWorker
         Dim bys() As Byte = Nothing
 
         Dim OutputStream As Stream
-        Dim iErrStep As Integer
 
 
         Try
@@ -312,23 +306,16 @@ Public Class HttpWorker
 
                 Dim fs As New FileStream(sFile, FileMode.Open, FileAccess.Read)
                 Dim br2 As New BinaryReader(fs)
-                iErrStep = 10
                 bys = br2.ReadBytes(iSizeFile)
-                iErrStep = 20
                 br2.Close()
-                iErrStep = 30
                 fs.Close()
 
 
                 Dim Response As HttpListenerResponse
                 Response = Context.Response
 
-                iErrStep = 40
-
-                iErrStep = 50
                 Response.ContentType = System.Web.MimeMapping.GetMimeMapping(sFile)
 
-                iErrStep = 60
                 Response.ContentLength64 = bys.Length
 
                 Response = Nothing
@@ -349,26 +336,20 @@ Public Class HttpWorker
 
             Else
 
-                iErrStep = 90
                 Context.Response.StatusCode = 404
-                iErrStep = 100
                 Context.Response.OutputStream.Close()
 
             End If
 
         Catch ex As Exception
 
-            iErrStep = 110
             Dim sSize As String
             If bys Is Nothing Then
-                iErrStep = 120
                 sSize = "Null"
             Else
-                iErrStep = 130
                 sSize = bys.Length
             End If
 
-            iErrStep = 140
             hsWritelogEx(PLUGIN_NAME, "HTTPServerSend Binary Length=" & sSize & " " & sFile, ex.Message)
 
         End Try

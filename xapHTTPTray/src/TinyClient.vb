@@ -118,13 +118,13 @@ Class TinyClient
 
         Dim IsClosed As Boolean
         Dim Received_Bytes() As Byte = Nothing
-        Dim CLient_EndPoint As System.Net.IPEndPoint
+        Dim Client_EndPoint As System.Net.IPEndPoint
 
         Try
             ' Receive overwrites this local with the sender's endpoint; Server itself stays
             ' unchanged.
-            CLient_EndPoint = Server
-            Received_Bytes = _UDPClient.Receive(CLient_EndPoint)
+            Client_EndPoint = Server
+            Received_Bytes = _UDPClient.Receive(Client_EndPoint)
             _BytesReceived = Received_Bytes.Length
         Catch ex As System.Threading.ThreadAbortException
             ' Stop aborts the thread; the flag keeps Finally from starting a replacement thread.

@@ -269,8 +269,7 @@ Public Class xAP2
 
     Private Sub UDP_AfterReceive(ByVal sender As Object, ByVal e As EventArgs) Handles UDP_Receive.AfterReceive
         Try
-            Dim sMessage As String = Me.UDP_Receive.Message
-            Me.ProcessReceivedMessage(sMessage)
+            Me.ProcessReceivedMessage(Me.UDP_Receive.Message)
         Catch
         End Try
 
